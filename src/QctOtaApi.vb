@@ -938,7 +938,7 @@ GetEntityDataTables_err:
         tdcust = tdc.Customization
         tdcust.Load()
         datatable = tdcust.Fields
-        datafield = datatable.Field("REQ", "BG_STATUS")
+        datafield = datatable.Field("REQ", FieldName)
 
         Return datafield
 
