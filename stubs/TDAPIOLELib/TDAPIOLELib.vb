@@ -3,9 +3,6 @@
 ' SampleServer.xml) read once per process and kept in memory under its full path; it is never
 ' written. Only the members that QctOtaApi, the example and the tests call are here.
 
-Imports System.IO
-Imports System.Runtime.InteropServices
-
 ''' <summary>Codes of the stand-in's failures; each is thrown as HRESULT &amp;H80040000 + code.</summary>
 Public Enum TDAPI_ERRORCODES
     ItemExists = 1002
