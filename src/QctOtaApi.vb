@@ -712,7 +712,7 @@ AddRootNode_err:
         tdcust = tdc.Customization
         tdcustlists = tdcust.Lists
         tdcustlist = tdcustlists.List(ListName)
-        found_node = tdcustlist.Find(SubNode)
+        found_node = tdcustlist.Find(SubNode.Name)
         tdcustlistnode = found_node.AddChild(NewItem)
         tdcust.Commit()
 
@@ -897,7 +897,7 @@ UserIsTDAdmin_err:
         ' With no connection, the out-parameters are left unchanged.
         If tdc Is Nothing Then
 
-            Return (False)
+            Return ("")
 
         End If
 

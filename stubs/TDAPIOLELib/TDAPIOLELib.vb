@@ -351,10 +351,9 @@ Public Class CustomizationList
         End Get
     End Property
 
-    ''' <summary>Finds the first item, at any depth, named by value (a name or a CustomizationListNode).</summary>
+    ''' <summary>Finds the first item, at any depth, named by value.</summary>
     Public Function Find(ByVal value As Object) As CustomizationListNode
-        Dim name As String = If(TypeOf value Is CustomizationListNode, CType(value, CustomizationListNode).Name, CStr(value))
-        Return _root.FindBelow(name)
+        Return _root.FindBelow(CStr(value))
     End Function
 End Class
 
