@@ -404,7 +404,7 @@ GetAllProjects_err:
 
     Public Function GetCurrentDomain(ByRef _errcode As TDAPI_ERRORCODES, ByRef _errmsg As String) As List
 
-        On Error GoTo getproject_err
+        On Error GoTo GetCurrentDomain_err
 
         Dim errcode As Long
 
@@ -415,7 +415,7 @@ GetAllProjects_err:
         domainlist.Add(tdc.DomainName)
         Return domainlist
 
-getproject_err:
+GetCurrentDomain_err:
 
         errcode = Err.Number - &H80040000
         _errcode = (errcode) And 65535
@@ -820,8 +820,8 @@ ReleaseConnections_err:
         Dim errcode As Long
 
         Dim tdcust As Customization
-        Dim tduser1 As ICustomizationUser
-        Dim tduser As ICustomizationUsers
+        Dim tduser As ICustomizationUser
+        Dim tdusers As ICustomizationUsers
 
         ' With no connection this returns False without setting _errcode, _errmsg or
         ' _userIsTDAdmin.
@@ -833,13 +833,13 @@ ReleaseConnections_err:
 
         tdcust = tdc.Customization
         tdcust.Load()
-        tduser = tdcust.Users
-        tduser1 = tduser.User(_userName)
-        tduser1 = tduser.User(_userName)
+        tdusers = tdcust.Users
+        tduser = tdusers.User(_userName)
+        tduser = tdusers.User(_userName)
 
 
         ' Membership is tested against the group named "TDAdmin".
-        If tduser1.InGroup("TDAdmin") Then
+        If tduser.InGroup("TDAdmin") Then
             _userIsTDAdmin = True
         Else
             _userIsTDAdmin = False
@@ -864,18 +864,18 @@ UserIsTDAdmin_err:
 
         Try
 
-            Dim tdc1 As Customization
+            Dim tdcust As Customization
             Dim tdcustlists As CustomizationLists
             Dim tdcustlist As CustomizationList
             Dim listnode As CustomizationListNode
             Dim listitem As CustomizationListNode
 
-            tdc1 = tdc.Customization
-            tdcustlists = tdc1.Lists
+            tdcust = tdc.Customization
+            tdcustlists = tdcust.Lists
             tdcustlist = tdcustlists.List(ListName)
             listnode = tdcustlist.RootNode
             listitem = listnode.AddChild(ItemName)
-            tdc1.Commit()
+            tdcust.Commit()
 
             Return listitem
 
@@ -924,7 +924,7 @@ GetEntityDataTables_err:
         Dim errcode As Long
 
         Dim datafield As CustomizationField
-        Dim datatable As CustomizationFields
+        Dim datafields As CustomizationFields
 
         ' With no connection this returns Nothing without setting the out-parameters.
         If tdc Is Nothing Then
@@ -937,8 +937,8 @@ GetEntityDataTables_err:
 
         tdcust = tdc.Customization
         tdcust.Load()
-        datatable = tdcust.Fields
-        datafield = datatable.Field("REQ", FieldName)
+        datafields = tdcust.Fields
+        datafield = datafields.Field("REQ", FieldName)
 
         Return datafield
 
