@@ -199,7 +199,7 @@ AddChildNode_err:
         _errcode = (errcode) And 65535
         ' Code 1002 is reported with a message naming the item. Every other code passes the API's
         ' own description through.
-        If (_errcode = CType(1002, TDAPI_ERRORCODES)) Then
+        If _errcode = 1002 Then
             _errmsg = "Unable to add Item '" & NewItem & "' to List"
         Else
             _errmsg = Err.Description
@@ -229,7 +229,7 @@ AddRootNode_err:
 
         errcode = Err.Number - &H80040000
         _errcode = (errcode) And 65535
-        If (_errcode = CType(1002, TDAPI_ERRORCODES)) Then
+        If _errcode = 1002 Then
             _errmsg = "Unable to add Item '" & NewItem & "' to List"
         Else
             _errmsg = Err.Description
@@ -318,7 +318,7 @@ Connect_err:
         tdcustlist = tdcust.Lists
         ' The removal is committed straight away, so the list and its items are gone as soon as
         ' this returns True.
-        tdcustlist.RemoveList((ListName))
+        tdcustlist.RemoveList(ListName)
         tdcust.Commit()
 
         Return True
@@ -750,7 +750,7 @@ AddChildNode_err:
             Else
                 ' A duplicate without overwrite returns Nothing with code 1366 and a message
                 ' naming the list. Nothing is changed on the server.
-                _errcode = CType(1366, TDAPI_ERRORCODES)
+                _errcode = 1366
                 _errmsg = "'" & ListName & "'" & " exists.  Cannot add duplicate List to Project."
                 Return Nothing
             End If
