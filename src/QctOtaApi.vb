@@ -271,17 +271,13 @@ CloseList_err:
 
         On Error GoTo Connect_err
 
-        Dim strmsg As String
         Dim errcode As Long
-
-        strmsg = "Failed to login"
 
         ' Requires InitConnectionEx to have created the connection first. On success only _errmsg
         ' is cleared and _errcode keeps its earlier value, so callers should test the return
         ' value.
         If Not tdc Is Nothing Then
 
-            strmsg = ""
             tdc.Connect(domainname, projectname)
             _errmsg = ""
             Connect = True
@@ -336,14 +332,10 @@ DeleteList_err:
 
         On Error GoTo Disconnect_err
 
-        Dim strmsg As String
         Dim errcode As Long
-
-        strmsg = "Failed to disconnect"
 
         If Not tdc Is Nothing Then
 
-            strmsg = ""
             ' Disconnect is only called on an open connection, so calling this twice still returns
             ' True.
             If tdc.Connected Then
@@ -537,9 +529,6 @@ GetUserGroups_err:
         On Error GoTo InitConnectionEx_err
 
         Dim errcode As Long
-        Dim strmsg As String
-
-        strmsg = "Failed to create TDConnection"
 
         ' Creates the connection object only once. After ReleaseConnections sets it to Nothing,
         ' the next call builds a new one.
@@ -547,7 +536,6 @@ GetUserGroups_err:
 
         If Not tdc Is Nothing Then
 
-            strmsg = ""
             ' Unlike the other operations, failures here are both returned in the out-parameters
             ' and shown in a dialog.
             tdc.InitConnectionEx(qcServer)
@@ -581,14 +569,10 @@ InitConnectionEx_err:
 
         On Error GoTo Login_err
 
-        Dim strmsg As String
         Dim errcode As Long
-
-        strmsg = "Failed to login"
 
         If Not tdc Is Nothing Then
 
-            strmsg = ""
             ' On success _errmsg is cleared but _errcode is left as it was.
             tdc.Login(username, password)
             _errmsg = ""
@@ -618,14 +602,10 @@ Login_err:
 
         On Error GoTo Logout_err
 
-        Dim strmsg As String
         Dim errcode As Long
-
-        strmsg = "Failed to disconnect"
 
         If Not tdc Is Nothing Then
 
-            strmsg = ""
             ' Logout is only called when a user is logged in, so repeated calls return True.
             If tdc.LoggedIn Then
 
@@ -774,14 +754,10 @@ OpenList_err:
 
         On Error GoTo ReleaseConnections_err
 
-        Dim strmsg As String
         Dim errcode As Long
-
-        strmsg = "Failed to disconnect"
 
         If Not tdc Is Nothing Then
 
-            strmsg = ""
             tdc.ReleaseConnection()
             ' Clearing the reference makes the status properties report False and forces
             ' InitConnectionEx to build a fresh connection.
@@ -834,7 +810,6 @@ ReleaseConnections_err:
         tdcust = tdc.Customization
         tdcust.Load()
         tdusers = tdcust.Users
-        tduser = tdusers.User(_userName)
         tduser = tdusers.User(_userName)
 
 
