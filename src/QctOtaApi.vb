@@ -249,11 +249,11 @@ AddRootNode_err:
 
         Dim errcode As Long
 
-        Dim Ret As Customization
+        Dim tdcust As Customization
 
-        Ret = tdc.Customization
+        tdcust = tdc.Customization
         ' If Commit fails, the pending changes are not reported as saved and False is returned.
-        Ret.Commit()
+        tdcust.Commit()
 
         Return True
 
